@@ -66,7 +66,9 @@ Public Class DDNS
         ' Update_IP starts its own thread and returns at once, so OnStart comes back quickly as
         ' the service controller expects.
         t1.Update_IP()
-        ' This runs on the start thread once per start, alongside the worker thread started above.
+        t2.Chk_up()
+        t3.IP_up()
+        ' This runs on the start thread once per start, alongside the worker threads started above.
         Functions.Send_Updates()
 
     End Sub

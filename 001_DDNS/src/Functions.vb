@@ -224,8 +224,54 @@ DidntFindIP:
     End Function
     Public Function ReadDoms() As Boolean
         Try
-
-
+            Dim xdoc As New XmlDocument
+            Dim mNode, domnode As XmlNode
+            Dim nodelist As XmlNodeList
+            Dim MyDDNS, MyCredentials, MyPassword, XMLResponse, Domain As String
+            Dim listed As New ArrayList
+            xdoc.Load("c:\\mintdata\\mintdns.xml")
+            ' Settings children by position: 0 base URL of the service, 3 user, 4 password.
+            mNode = xdoc.SelectSingleNode("main/settings")
+            MyDDNS = mNode.ChildNodes.Item(0).InnerText
+            MyCredentials = mNode.ChildNodes.Item(3).InnerText
+            MyPassword = mNode.ChildNodes.Item(4).InnerText
+            If MyCredentials = "" Or MyPassword = "" Then
+                Return False
+            End If
+            XMLResponse = Connect(MyDDNS + "/client/domlook.aspx", MyCredentials, MyPassword)
+            ' Any other reply that is not XML, such as "Failed", throws in LoadXml and is logged.
+            If XMLResponse = "Offline" Or XMLResponse = "nouser" Or XMLResponse = "nodom" Then
+                Return False
+            End If
+            Dim doc As New XmlDocument
+            doc.LoadXml(XMLResponse)
+            For Each node As XmlNode In doc.SelectNodes("/records/domain")
+                ' Server domain children by position: 0 host, 1 IP, 2 disabled flag.
+                Domain = node.ChildNodes.Item(0).InnerText
+                listed.Add(Domain.ToLower)
+                domnode = Nothing
+                For Each existing As XmlNode In xdoc.SelectNodes("main/domain")
+                    If String.Compare(existing.ChildNodes.Item(0).InnerText, Domain, True) = 0 Then domnode = existing
+                Next
+                If domnode Is Nothing Then
+                    ' New domains start on the default method; an update leaves the method alone.
+                    domnode = xdoc.DocumentElement.AppendChild(xdoc.CreateElement("domain"))
+                    domnode.AppendChild(xdoc.CreateElement("name")).InnerText = Domain
+                    domnode.AppendChild(xdoc.CreateElement("ip"))
+                    domnode.AppendChild(xdoc.CreateElement("disabled"))
+                    domnode.AppendChild(xdoc.CreateElement("method")).InnerText = "Default Detection Method"
+                End If
+                domnode.ChildNodes.Item(1).InnerText = node.ChildNodes.Item(1).InnerText
+                domnode.ChildNodes.Item(2).InnerText = node.ChildNodes.Item(2).InnerText
+            Next
+            ' Domains that the server no longer lists are removed, compared without case.
+            nodelist = xdoc.SelectNodes("main/domain")
+            For i As Integer = nodelist.Count - 1 To 0 Step -1
+                If Not listed.Contains(nodelist.Item(i).ChildNodes.Item(0).InnerText.ToLower) Then
+                    xdoc.DocumentElement.RemoveChild(nodelist.Item(i))
+                End If
+            Next
+            xdoc.Save("c:\\mintdata\\mintdns.xml")
         Catch
             CreateError(Err.Description & " " & Err.Source, Err.Number)
         End Try

@@ -25,6 +25,7 @@ Module Module1
             Call Help()
         End If
         If args(1) = "reg" Then reg(args(2))
+        If args(1) = "dns" Then dns(args(2))
 
     End Sub
     Private Function Help()
