@@ -8,7 +8,7 @@ Public Class MintsTests
     Private Shared ReadOnly Database As String = AppDomain.CurrentDomain.BaseDirectory & "progdb.mdb"
 
     ''' <summary>A new progdb.mdb whose Settings point at the server, with the given statements run on it.</summary>
-    Private Shared Sub MakeDatabase(ByVal server As Loopback, ByVal ParamArray statements() As String)
+    Friend Shared Sub MakeDatabase(ByVal server As Loopback, ByVal ParamArray statements() As String)
         For Each file As String In IO.Directory.GetFiles(IO.Path.GetDirectoryName(Database), IO.Path.GetFileName(Database) & "*")
             IO.File.Delete(file)
         Next
