@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports Xunit
 
-''' <summary>The two WinForms parts, their forms opened as the programs open them (under Xvfb).</summary>
+''' <summary>The two WinForms parts under Xvfb: edithost's form opened as the program opens it, the updater run as its own program.</summary>
 Public Class FormTests
 
     ''' <summary>Clicks the button and closes the message box that the click opens; says whether one opened.</summary>
@@ -63,27 +63,49 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub Updater_DownloadsBothFilesFromTheServerInProgdb()
+    Public Sub Updater_SwapsInTheDownloadedFilesAndStartsTheService()
         Using server As New Loopback
             MintsTests.MakeDatabase(server)
-            Dim expected As New Dictionary(Of String, Byte())
-            For Each name As String In New String() {"ddns", "ddnsclient"}
-                expected(name) = Enumerable.Range(0, 200000 + name.Length).Select(Function(i) CByte(i Mod 251)).ToArray()
-                File.WriteAllBytes(Path.Combine(server.Folder, "update", name & ".exe"), expected(name))
-                File.Delete(AppDomain.CurrentDomain.BaseDirectory & name & ".exu")
+            ' The updater in a folder of its own, as it is installed, beside ServiceStart.exe and the service's settings.
+            Dim folder As String = Path.Combine(server.Folder, "app")
+            Directory.CreateDirectory(folder)
+            Dim built As String = AppDomain.CurrentDomain.BaseDirectory
+            For Each name As String In New String() {"Updater.exe", "OleDb.dll", "Management.dll", "ServiceStart.exe"}
+                File.Copy(Path.Combine(built, name), Path.Combine(folder, name))
             Next
-            Using form As New Updater.Form1
-                form.Show()
+            File.Copy(MintsTests.Database, Path.Combine(folder, "progdb.mdb"))
+            ' Where MONO_IOMAP=all (set by tests/run) finds the service's c:\\mintdata\\mintdns.xml.
+            Directory.CreateDirectory(Path.Combine(folder, "c:", "mintdata"))
+            File.Copy(Path.Combine(built, "mintdns.xml"), Path.Combine(folder, "c:", "mintdata", "mintdns.xml"))
+            File.Copy(Path.Combine(built, "DDNS.exe"), Path.Combine(server.Folder, "update", "ddns.exe"))
+            File.Copy(Path.Combine(built, "mint.exe"), Path.Combine(server.Folder, "update", "ddnsclient.exe"))
+            Dim lockFile As String = Path.Combine(folder, "ddns.lock")
+            Try
+                ' Its own process: the updater ends with End.
+                Using updater As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(folder, "Updater.exe") & """") With {.UseShellExecute = False})
+                    Dim ended As Boolean = updater.WaitForExit(30000)
+                    If Not ended Then updater.Kill()
+                    Assert.True(ended)
+                End Using
+                For Each name As String In New String() {"ddns.exe", "ddnsclient.exe"}
+                    Assert.Equal(File.ReadAllBytes(Path.Combine(server.Folder, "update", name)), File.ReadAllBytes(Path.Combine(folder, name)))
+                Next
+                Assert.Empty(Directory.GetFiles(folder, "*.exu"))
+                ' ServiceStart started the new ddns.exe under mono-service, whose lock file holds its process id.
                 Dim deadline As Date = Now.AddSeconds(20)
-                Do While Now < deadline AndAlso Not expected.All(Function(pair) File.Exists(AppDomain.CurrentDomain.BaseDirectory & pair.Key & ".exu") AndAlso
-                                                                     New FileInfo(AppDomain.CurrentDomain.BaseDirectory & pair.Key & ".exu").Length = pair.Value.Length)
-                    Application.DoEvents()
-                    Threading.Thread.Sleep(50)
+                Do While Now < deadline AndAlso Not (File.Exists(lockFile) AndAlso IsNumeric(File.ReadAllText(lockFile)))
+                    Threading.Thread.Sleep(100)
                 Loop
-            End Using
-            For Each pair In expected
-                Assert.Equal(pair.Value, File.ReadAllBytes(AppDomain.CurrentDomain.BaseDirectory & pair.Key & ".exu"))
-            Next
+                Threading.Thread.Sleep(1000)
+                Assert.False(Process.GetProcessById(CInt(File.ReadAllText(lockFile))).HasExited)
+            Finally
+                If File.Exists(lockFile) AndAlso IsNumeric(File.ReadAllText(lockFile)) Then
+                    Try
+                        Process.GetProcessById(CInt(File.ReadAllText(lockFile))).Kill()
+                    Catch ex As ArgumentException
+                    End Try
+                End If
+            End Try
         End Using
     End Sub
 

@@ -5,7 +5,7 @@ Imports Mints
 ''' <summary>004_Mints: its Functions on a progdb.mdb made from the shipped schema where the code looks for it.</summary>
 Public Class MintsTests
 
-    Private Shared ReadOnly Database As String = AppDomain.CurrentDomain.BaseDirectory & "progdb.mdb"
+    Friend Shared ReadOnly Database As String = AppDomain.CurrentDomain.BaseDirectory & "progdb.mdb"
 
     ''' <summary>A new progdb.mdb whose Settings point at the server, with the given statements run on it.</summary>
     Friend Shared Sub MakeDatabase(ByVal server As Loopback, ByVal ParamArray statements() As String)
