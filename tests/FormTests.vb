@@ -80,6 +80,8 @@ Public Class FormTests
             File.Copy(Path.Combine(built, "DDNS.exe"), Path.Combine(server.Folder, "update", "ddns.exe"))
             File.Copy(Path.Combine(built, "mint.exe"), Path.Combine(server.Folder, "update", "ddnsclient.exe"))
             Dim lockFile As String = Path.Combine(folder, "ddns.lock")
+            ' The process id that mono-service writes in its lock file; 0 while there is none.
+            Dim serviceId As Func(Of Integer) = Function() If(File.Exists(lockFile) AndAlso IsNumeric(File.ReadAllText(lockFile)), CInt(File.ReadAllText(lockFile)), 0)
             Try
                 ' Its own process: the updater ends with End.
                 Using updater As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(folder, "Updater.exe") & """") With {.UseShellExecute = False})
@@ -93,15 +95,15 @@ Public Class FormTests
                 Assert.Empty(Directory.GetFiles(folder, "*.exu"))
                 ' ServiceStart started the new ddns.exe under mono-service, whose lock file holds its process id.
                 Dim deadline As Date = Now.AddSeconds(20)
-                Do While Now < deadline AndAlso Not (File.Exists(lockFile) AndAlso IsNumeric(File.ReadAllText(lockFile)))
+                Do While Now < deadline AndAlso serviceId() = 0
                     Threading.Thread.Sleep(100)
                 Loop
                 Threading.Thread.Sleep(1000)
-                Assert.False(Process.GetProcessById(CInt(File.ReadAllText(lockFile))).HasExited)
+                Assert.False(Process.GetProcessById(serviceId()).HasExited)
             Finally
-                If File.Exists(lockFile) AndAlso IsNumeric(File.ReadAllText(lockFile)) Then
+                If serviceId() <> 0 Then
                     Try
-                        Process.GetProcessById(CInt(File.ReadAllText(lockFile))).Kill()
+                        Process.GetProcessById(serviceId()).Kill()
                     Catch ex As ArgumentException
                     End Try
                 End If

@@ -33,7 +33,7 @@ End Class
 
 Public Class Win32Process
 
-    ''' <summary>The program's file name, as Windows gives it (Mono gives a managed program's assembly name).</summary>
+    ''' <summary>The program's file name, as Windows gives it (under Mono another managed program's is mono-sgen.exe).</summary>
     Public ReadOnly Property Name As String
 
     Public Sub New(ByVal name As String)
