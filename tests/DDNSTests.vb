@@ -63,9 +63,33 @@ Public Class DDNSTests
         Assert.True(Functions.CheckDaily(FormatDateTime(DateAdd(DateInterval.Minute, -2, TimeOfDay), DateFormat.ShortTime)))
         Functions.Hours = 1
         Assert.False(Functions.CheckDaily(FormatDateTime(TimeOfDay, DateFormat.ShortTime)))
+        ' Ten minutes ahead on the clock is 23:50 ago, past midnight: due after 1:01, not after 23:55.
+        Assert.True(Functions.CheckDaily(FormatDateTime(DateAdd(DateInterval.Minute, 10, TimeOfDay), DateFormat.ShortTime)))
+        Functions.Hours = 23
+        Functions.Minutes = 55
+        Assert.False(Functions.CheckDaily(FormatDateTime(DateAdd(DateInterval.Minute, 10, TimeOfDay), DateFormat.ShortTime)))
         Functions.Hours = 0
         Functions.Minutes = 0
         Assert.False(Functions.CheckDaily(FormatDateTime(DateAdd(DateInterval.Hour, -2, TimeOfDay), DateFormat.ShortTime)))
+    End Sub
+
+    <Fact>
+    Public Sub CreateError_TakesANegativeErrorNumber()
+        ' A COM error's Err.Number is its HRESULT.
+        Functions.CreateError("test", -2147467259)
+    End Sub
+
+    <Fact>
+    Public Sub Connect_OverHttpsTakesOnlyAValidCertificate()
+        ' The licence-server stand-in that tests/run starts, with a certificate trusted for its name alone.
+        Assert.Equal("FAIL", Functions.Connect("https://www.registration-server.example/"))
+        Assert.Equal("Failed", Functions.Connect("https://127.0.0.1/"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateWorker_LogsAnUnreadableSettingsFileAndEnds()
+        IO.File.WriteAllText(SettingsFile, "")
+        Call New UpThread().IP_Update()
     End Sub
 
     <Fact>
@@ -83,7 +107,10 @@ Public Class DDNSTests
     <Fact>
     Public Sub MaintainIPDetect_MarksAFailingMethodInoperable()
         Using server As New Loopback
-            WriteSettings(server, Detection("No page", "Router", server.Url & "/missing.html", "WAN", "10.0.0.1"),
+            ' The default method's check page is on a server that is gone; its reply is not an address.
+            Dim gone As New Loopback
+            gone.Dispose()
+            WriteSettings(gone, Detection("No page", "Router", server.Url & "/missing.html", "WAN", "10.0.0.1"),
                           Detection("No keyword", "Router", server.Url & "/router.html", "DSL", "10.0.0.1"),
                           Detection("No adapter", "Adapter", ip:="10.0.0.1", index:="99999"))
             Functions.Maintain_IP_Detect()
@@ -91,6 +118,7 @@ Public Class DDNSTests
                 Assert.Equal("Inoperable", Read("main/detection[name='" & name & "']/status"))
                 Assert.Equal("10.0.0.1", Read("main/detection[name='" & name & "']/ip"))
             Next
+            Assert.Equal("", Read("main/detection[name='Default Detection Method']/ip"))
         End Using
     End Sub
 

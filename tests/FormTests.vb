@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Net
 Imports System.Windows.Forms
 Imports Xunit
 
@@ -62,10 +63,35 @@ Public Class FormTests
         Next
     End Sub
 
+    ''' <summary>Serves the update folder on a port of its own, the second half of ddnsclient.exe two seconds after the first.</summary>
+    Private Shared Function SlowUpdates(ByVal folder As String, ByVal port As Integer) As HttpListener
+        Dim listener As New HttpListener
+        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        listener.Start()
+        Dim serve As AsyncCallback = Nothing
+        serve = Sub(result As IAsyncResult)
+                    Try
+                        Dim context As HttpListenerContext = listener.EndGetContext(result)
+                        listener.BeginGetContext(serve, Nothing)
+                        Dim body As Byte() = File.ReadAllBytes(Path.Combine(folder, context.Request.Url.AbsolutePath.TrimStart("/"c)))
+                        context.Response.ContentLength64 = body.Length
+                        context.Response.OutputStream.Write(body, 0, body.Length \ 2)
+                        If context.Request.Url.AbsolutePath.EndsWith("ddnsclient.exe") Then Threading.Thread.Sleep(2000)
+                        context.Response.OutputStream.Write(body, body.Length \ 2, body.Length - body.Length \ 2)
+                        context.Response.Close()
+                    Catch ex As HttpListenerException
+                    Catch ex As ObjectDisposedException
+                    End Try
+                End Sub
+        listener.BeginGetContext(serve, Nothing)
+        Return listener
+    End Function
+
     <Fact>
     Public Sub Updater_SwapsInTheDownloadedFilesAndStartsTheService()
-        Using server As New Loopback
-            MintsTests.MakeDatabase(server)
+        Using server As New Loopback, slow As HttpListener = SlowUpdates(server.Folder, server.Port + 1000)
+            ' ddns.exe comes in whole while ddnsclient.exe is still coming.
+            MintsTests.MakeDatabase(server, "UPDATE Settings SET Server = 'http://127.0.0.1:" & (server.Port + 1000) & "'")
             ' The updater in a folder of its own, as it is installed, beside ServiceStart.exe and the service's settings.
             Dim folder As String = Path.Combine(server.Folder, "app")
             Directory.CreateDirectory(folder)

@@ -43,8 +43,6 @@ Public Class MintTests
     ''' <summary>Needs the licence-server stand-in that tests/run starts for www.registration-server.example.</summary>
     <Fact>
     Public Sub Reg_IsRefusedByTheLicenceServer()
-        ' As in mint's own process: 001_DDNS's Connect, run by other tests here, refuses every certificate.
-        Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
         Dim output As String = Mint("reg", "XXXXXXXXXXXXXXXXX")
         Assert.Contains("Registration failed. Invalid serial number.", output)
         Assert.DoesNotContain("unlocked", output)
@@ -76,6 +74,17 @@ Public Class MintTests
         parser.Remove("b")
         Assert.Equal("A=1 flag name=mint path=""C:\my files""", parser.Expression)
         Assert.Throws(Of ArgumentException)(Sub() parser.Add("flag"))
+    End Sub
+
+    <Fact>
+    Public Sub TextParser_TakesLongerDelimitersAndOperatorsAndNoQualifier()
+        Dim parser As New mint.TextParser("b:=2;;a:=1", ";;", Nothing, ":=")
+        Assert.Equal(New String() {"a", "b"}, parser.GetKeyList())
+        Assert.Equal("1", parser("a"))
+        Assert.Equal("a:=1;;b:=2", parser.Expression)
+        parser = New mint.TextParser("", ";", """", "=")
+        parser.Add("flag")
+        Assert.Equal(New String() {"flag"}, parser.GetKeyList())
     End Sub
 
 End Class

@@ -33,6 +33,7 @@ Public Class MintsTests
         Assert.False(Functions.ValidIP("0.1.1.1"))
         Assert.False(Functions.ValidIP("10.1.1.256"))
         Assert.False(Functions.ValidIP("10.1.1"))
+        Assert.False(Functions.ValidIP("10.1.1.1.1"))
         Assert.False(Functions.ValidIP("10.a.1.1"))
     End Sub
 
@@ -51,9 +52,20 @@ Public Class MintsTests
         Assert.True(Functions.CheckDaily(FormatDateTime(DateAdd(DateInterval.Minute, -2, TimeOfDay), DateFormat.ShortTime)))
         Functions.Hours = 1
         Assert.False(Functions.CheckDaily(FormatDateTime(TimeOfDay, DateFormat.ShortTime)))
+        ' Ten minutes ahead on the clock is 23:50 ago, past midnight: due after 1:01, not after 23:55.
+        Assert.True(Functions.CheckDaily(FormatDateTime(DateAdd(DateInterval.Minute, 10, TimeOfDay), DateFormat.ShortTime)))
+        Functions.Hours = 23
+        Functions.Minutes = 55
+        Assert.False(Functions.CheckDaily(FormatDateTime(DateAdd(DateInterval.Minute, 10, TimeOfDay), DateFormat.ShortTime)))
         Functions.Hours = 0
         Functions.Minutes = 0
         Assert.False(Functions.CheckDaily(FormatDateTime(DateAdd(DateInterval.Hour, -2, TimeOfDay), DateFormat.ShortTime)))
+    End Sub
+
+    <Fact>
+    Public Sub CreateError_TakesANegativeErrorNumber()
+        ' A COM error's Err.Number is its HRESULT.
+        Functions.CreateError("test", -2147467259)
     End Sub
 
     <Fact>

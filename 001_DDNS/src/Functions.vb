@@ -13,7 +13,7 @@ Module Functions
     Cryptography.X509Certificates.X509Certificate, ByVal chain As System. _
     Security.Cryptography.X509Certificates.X509Chain, ByVal _
     sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
-        Return (False)
+        Return (sslPolicyErrors = System.Net.Security.SslPolicyErrors.None)
     End Function
 
 
@@ -157,7 +157,7 @@ DidntFindIP:
             Dim Time As Integer = (Hours * 60) + (Minutes)
             If (comp >= (left + Time)) Then
                 exists = True
-            ElseIf (comp - Time + 1440 <= left) Then
+            ElseIf (comp < left And comp - Time + 1440 >= left) Then
                 exists = True
             End If
             CheckDaily = exists
@@ -170,18 +170,22 @@ DidntFindIP:
         ' The source has to be registered in the Event Log for WriteEntry to succeed.
         log.Source = "DDNS Enterprise Client"
         log.WriteEntry(msg, EventLogEntryType.Information, evID)
+        log.Dispose()
         Return Nothing
     End Function
     Public Function CreateWarning(ByVal msg As String, ByVal evID As Integer)
         Dim log As EventLog = New EventLog()
         log.Source = "DDNS Enterprise Client"
         log.WriteEntry(msg, EventLogEntryType.Warning, evID)
+        log.Dispose()
         Return Nothing
     End Function
     Public Function CreateError(ByVal msg As String, ByVal evID As Integer)
         Dim log As EventLog = New EventLog()
         log.Source = "DDNS Enterprise Client"
-        log.WriteEntry(msg, EventLogEntryType.Error, evID)
+        ' Callers pass Err.Number, negative for a COM error's HRESULT; its low word is an event ID.
+        log.WriteEntry(msg, EventLogEntryType.Error, evID And &HFFFF)
+        log.Dispose()
         Return Nothing
     End Function
     Public Function App_Path() As String
@@ -272,6 +276,7 @@ DidntFindIP:
                 End If
             Next
             xdoc.Save("c:\\mintdata\\mintdns.xml")
+            ReadDoms = True
         Catch
             CreateError(Err.Description & " " & Err.Source, Err.Number)
         End Try
@@ -345,10 +350,10 @@ DidntFindIP:
                 End If
 
                 If (Not AdapterIndex = vbNullString) Then
-                    ' When an adapter reports several addresses, the last one in the array is
-                    ' kept.
+                    ' When an adapter reports several addresses, the last IPv4 one in the array
+                    ' is kept; IPv6 addresses are passed over.
                     For Each temp In MULTIIP
-                        ipAddress = temp
+                        If ValidIP(temp) Then ipAddress = temp
                         BrandNew = ipAddress
                     Next
 
@@ -552,11 +557,11 @@ Ending:
                     OldOne = xnode.ChildNodes.Item(3).InnerText
                     Valid = MyPath & "/ipcheck.aspx"
                     ' The whole body of the check page is taken as the address, so that page has
-                    ' to return the address and nothing else.
+                    ' to return the address and nothing else; any other reply is not stored.
                     KeyedIP = Connect(Valid)
                     ValidKeyed = ValidIP(OldOne)
                     ValidUsable = ValidIP(KeyedIP)
-                    If Not (OldOne = KeyedIP) Then
+                    If Not (OldOne = KeyedIP) And ValidUsable Then
                         lastmodified = True
                         CreateInformational("An IP change was detected: " & "Default Connection Method", 111)
                         xnode.ChildNodes.Item(3).InnerText = KeyedIP

@@ -15,9 +15,9 @@ Public Class UpThread
     Sub IP_Update()
         Dim Xdoc As New XmlDocument()
         Xdoc.XmlResolver = Nothing
-        ' The file is loaded once, so edits take effect only after a restart.
-        Xdoc.Load("c:\\mintdata\\mintdns.xml")
         Try
+            ' The file is loaded once, so edits take effect only after a restart.
+            Xdoc.Load("c:\\mintdata\\mintdns.xml")
             While True
                 Dim SettingsNode As XmlNode = Xdoc.SelectSingleNode("main/settings")
                 ' Without a settings node the worker ends quietly and no further checks run.

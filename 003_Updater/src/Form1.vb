@@ -11,6 +11,7 @@ Public Class Form1
 
     Private wc As WebClient
     Private wc1 As WebClient
+    Private firstDownloaded As Boolean
 
     Private Sub OnDownloadProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
         Try
@@ -20,9 +21,24 @@ Public Class Form1
             If percentage < 100 Then
                 ProgressBar1.Value = percentage
             Else
-                'All pieces are downloaded. Download complete.
                 ProgressBar1.Value = 0
+            End If
+        Catch ex As Exception
 
+        End Try
+    End Sub
+
+    Private Sub OnFileDownloadCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
+        If e.Cancelled Then
+        ElseIf e.Error IsNot Nothing Then
+            MsgBox(e.Error.Message, vbCritical)
+            End
+        ElseIf Not firstDownloaded Then
+            ' The other file is still downloading.
+            firstDownloaded = True
+        Else
+            Try
+                'All pieces are downloaded. Download complete.
                 Dim processes As Process() = Process.GetProcessesByName("DDNS")
                 For Each proccess As Process In processes
                     proccess.Kill()
@@ -47,15 +63,9 @@ Public Class Form1
                 Process.Start(AppDomain.CurrentDomain.BaseDirectory & "ServiceStart.exe")
 
                 End
-            End If
-        Catch ex As Exception
-
-        End Try
-    End Sub
-
-    Private Sub OnFileDownloadCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
-        If e.Cancelled Then
-        ElseIf e.Error IsNot Nothing Then
+            Catch ex As Exception
+                MsgBox(ex.Message, vbCritical)
+            End Try
         End If
     End Sub
 

@@ -42,8 +42,8 @@ Module Functions
                                 If CDbl(strIP(i)) > 255 Or CDbl(strIP(i)) < 0 Then Exit Function
                         End Select
                     Next
+                    ValidIP = True
                 End If
-                ValidIP = True
             End If
         Catch
             CreateError(Err.Description & " " & Err.Source, Err.Number)
@@ -134,7 +134,7 @@ Module Functions
             ' gives True.
             If ntime >= (ptime + iTime) Then
                 satisfied = True
-            ElseIf (ntime - iTime + 1440) <= ptime Then
+            ElseIf ntime < ptime And (ntime - iTime + 1440) >= ptime Then
                 satisfied = True
             End If
             Return satisfied
@@ -158,6 +158,7 @@ Module Functions
         ' All three writers share this source name, so every entry appears under one source.
         e1.Source = "DDNS Enterprise Client"
         e1.WriteEntry(msg, System.Diagnostics.EventLogEntryType.Information, evID)
+        e1.Dispose()
         Return vbNullString
     End Function
 
@@ -172,6 +173,7 @@ Module Functions
         Dim e1 As New System.Diagnostics.EventLog
         e1.Source = "DDNS Enterprise Client"
         e1.WriteEntry(msg, System.Diagnostics.EventLogEntryType.Warning, evID)
+        e1.Dispose()
         Return vbNullString
     End Function
 
@@ -186,9 +188,9 @@ Module Functions
         Dim e1 As New System.Diagnostics.EventLog
         e1.Source = "DDNS Enterprise Client"
         ' Callers pass Err.Number as the event ID, and WriteEntry throws for an ID outside 0 to
-        ' 65535. This is called from Catch blocks and is not guarded itself, so a failure here
-        ' escapes the function that caught the first error.
-        e1.WriteEntry(msg, System.Diagnostics.EventLogEntryType.Error, evID)
+        ' 65535. A COM error's number is its negative HRESULT, so only its low word is passed.
+        e1.WriteEntry(msg, System.Diagnostics.EventLogEntryType.Error, evID And &HFFFF)
+        e1.Dispose()
         Return vbNullString
     End Function
 
@@ -352,14 +354,18 @@ Module Functions
                     dbCommand = New OleDbCommand("Delete From Domains Where URL = ?", dbConn)
                     dbCommand.Parameters.AddWithValue("?", domName)
                     odr = dbCommand.ExecuteReader
+                    odr.Close()
                 End If
             Next
             odr.Close()
             dbConn.Close()
+            ReadDoms = True
 
         Catch
             ReadDoms = False
             CreateError(Err.Description & " " & Err.Source, Err.Number)
+        Finally
+            dbConn.Close()
         End Try
     End Function
 
@@ -392,6 +398,8 @@ Module Functions
             dbConn.Close()
         Catch
             CreateError(Err.Description & " " & Err.Source, Err.Number)
+        Finally
+            dbConn.Close()
         End Try
     End Function
 
@@ -424,10 +432,10 @@ Module Functions
                     strIPs = CType(objMO("ipaddress"), String())
                 End If
                 If strIX <> "" Then
-                    ' Only the last address in the adapter's list is kept. If it is not a dotted
-                    ' IPv4 string, ValidIP rejects it and the row is marked Inoperable.
+                    ' Only the last valid IPv4 address in the adapter's list is kept; IPv6
+                    ' addresses are passed over. Without one the row is marked Inoperable.
                     For Each ipVal In strIPs
-                        strIP = ipVal
+                        If ValidIP(ipVal) Then strIP = ipVal
                     Next
                 End If
             Next
@@ -490,6 +498,8 @@ Module Functions
             odr = dbCommand.ExecuteReader
         Catch
             CreateError(Err.Description & " " & Err.Source, Err.Number)
+        Finally
+            dbConn.Close()
         End Try
     End Function
 
@@ -551,6 +561,8 @@ Module Functions
             dbConn.Close()
         Catch
             CreateError(Err.Description & " " & Err.Source, Err.Number)
+        Finally
+            dbConn.Close()
         End Try
     End Function
 End Module

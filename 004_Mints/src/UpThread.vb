@@ -50,6 +50,8 @@ Public Class UpThread
             End While
         Catch
             Functions.CreateError(Err.Description & " " & Err.Source, Err.Number)
+        Finally
+            Conn.Close()
         End Try
     End Sub
 

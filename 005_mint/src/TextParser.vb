@@ -112,9 +112,9 @@ Public Class TextParser : Inherits SortedList
         If value Is Nothing OrElse value.Trim.Length = 0 Then
             Me.Expression &= Me.Delimiter & key
         Else
-            If (Me.IgnoreCase AndAlso value.ToUpper.IndexOf(Me.Delimiter.ToUpper) > 0) OrElse _
+            If (Me.IgnoreCase AndAlso value.ToUpper.IndexOf(Me.Delimiter.ToUpper) >= 0) OrElse _
                 (Me.IgnoreCase AndAlso value.ToUpper.IndexOf(Me.Qualifier.ToUpper) >= 0) OrElse _
-                (Not Me.IgnoreCase AndAlso value.IndexOf(Me.Delimiter) > 0) OrElse _
+                (Not Me.IgnoreCase AndAlso value.IndexOf(Me.Delimiter) >= 0) OrElse _
                 (Not Me.IgnoreCase AndAlso value.IndexOf(Me.Qualifier) >= 0) Then
                 Me.Expression &= Me.Delimiter & key & Me.Operator & Me.Qualifier & value & Me.Qualifier
             Else
@@ -164,7 +164,7 @@ Public Class TextParser : Inherits SortedList
 
     Public Overloads Sub Remove(ByVal key As String)
         If Me.ContainsKey(key) Then
-            MyBase.Remove(key)
+            MyBase.Remove(key.Trim)
             Me.Sort
         End If
     End Sub
@@ -203,12 +203,12 @@ Public Class TextParser : Inherits SortedList
 
         For i As Integer = 0 To expression.Length - 1
 
-            If Not (qualifier Is Nothing) AndAlso (String.Compare(expression.Substring(i, qualifier.Length), qualifier, ignoreCase) = 0) Then
+            If qualifier <> "" AndAlso (String.Compare(expression, i, qualifier, 0, qualifier.Length, ignoreCase) = 0) Then
                 q = Not q
-            ElseIf Not q AndAlso (Not delimiter Is Nothing) AndAlso (String.Compare(expression.Substring(i, delimiter.Length), delimiter, ignoreCase) = 0) Then
+            ElseIf Not q AndAlso (Not delimiter Is Nothing) AndAlso (String.Compare(expression, i, delimiter, 0, delimiter.Length, ignoreCase) = 0) Then
                 fields.Add(expression.Substring(f, i - f))
                 l += 1
-                f = i + 1
+                f = i + delimiter.Length
             End If
 
         Next
@@ -249,13 +249,13 @@ Public Class TextParser : Inherits SortedList
 
                 If p > 0 Then
                     key = f.Substring(0, p).Trim
-                    value = f.Substring(p + 1).Trim
+                    value = f.Substring(p + Me.Operator.Length).Trim
                 Else
                     key = f.Trim
                     value = Nothing
                 End If
 
-                If Not MyBase.ContainsKey(key) Then
+                If key <> "" AndAlso Not MyBase.ContainsKey(key) Then
                     MyBase.Add(key, value)
                 End If
 
@@ -276,6 +276,7 @@ Public Class TextParser : Inherits SortedList
                 Me.m_Expression &= Me.Delimiter & key & Me.Operator & value
             End If
         Next
+        If Me.m_Expression.StartsWith(Me.Delimiter, StringComparison.Ordinal) Then Me.m_Expression = Me.m_Expression.Substring(Me.Delimiter.Length)
         Me.m_Expression = Me.m_Expression.Trim
     End Sub
 

@@ -1,6 +1,6 @@
 ' Stand-in for WMI's System.Management, which Mono lacks. It answers only the query that the
 ' services' TAdapter sends (Win32_NetworkAdapterConfiguration where index = N) from this
-' machine's real network interfaces.
+' machine's real network interfaces, listing an adapter's IPv4 addresses before its IPv6 ones as WMI does.
 Imports System.Net.NetworkInformation
 Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
@@ -22,7 +22,7 @@ Namespace System.Management
                 Dim properties As IPInterfaceProperties = adapter.GetIPProperties()
                 If Not adapter.Supports(NetworkInterfaceComponent.IPv4) OrElse properties.GetIPv4Properties().Index <> index Then Continue For
                 Dim addresses = From unicast In properties.UnicastAddresses
-                                Where unicast.Address.AddressFamily = AddressFamily.InterNetwork
+                                Order By unicast.Address.AddressFamily = AddressFamily.InterNetworkV6
                                 Select text = unicast.Address.ToString()
                 Dim item As New ManagementObject
                 item.values("Index") = index
