@@ -130,12 +130,10 @@ DidntFindIP:
     ''' Throws when the string is shorter than index, as does Righty. CheckDaily catches that.
     ''' </summary>
     Private Function Lefty(ByVal str As String, ByVal index As Integer) As String
-        Dim strTempA As String = str.Substring(0, index)
-        Return strTempA
+        Return str.Substring(0, index)
     End Function
     Private Function Righty(ByVal str As String, ByVal index As Integer) As String
-        Dim strTempB As String = str.Substring(str.Length - index)
-        Return strTempB
+        Return str.Substring(str.Length - index)
     End Function
     Public Function CheckDaily(ByRef tempTimeNow As String) As Boolean
         '00:00
@@ -193,11 +191,10 @@ DidntFindIP:
     End Function
     Public Function Connect(ByRef URL As String, Optional ByVal UserID As String = "", Optional ByVal Password As String = "") As String
         Try
-            Dim CC As Net.HttpWebRequest
+            Dim Request As Net.HttpWebRequest
             Dim response As Net.HttpWebResponse
             Dim TransStream As IO.Stream
             Dim TransRead As IO.StreamReader
-            Dim Buffer As String
             System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateRemoteCertificate
             Dim Cred As System.Net.NetworkCredential = New System.Net.NetworkCredential(UserID, Password)
 
@@ -207,17 +204,16 @@ DidntFindIP:
 
             ' The result is "Offline", "Failed" or the whole response body. Callers test for
             ' "Failed" and "ok" by exact text.
-            CC = System.Net.WebRequest.Create(URL)
-            CC.UserAgent = "DDNS"
-            CC.Method = "GET"
-            CC.Credentials = Cred
-            response = CC.GetResponse()
+            Request = System.Net.WebRequest.Create(URL)
+            Request.UserAgent = "DDNS"
+            Request.Method = "GET"
+            Request.Credentials = Cred
+            response = Request.GetResponse()
             TransStream = response.GetResponseStream()
             TransRead = New IO.StreamReader(TransStream)
-            Buffer = TransRead.ReadToEnd
-            Connect = Buffer
+            Connect = TransRead.ReadToEnd
             TransStream.Close()
-            CC = Nothing
+            Request = Nothing
             response = Nothing
             TransStream = Nothing
             TransRead = Nothing
@@ -288,7 +284,7 @@ DidntFindIP:
             Dim xDoc As XmlDocument
             Dim xNode As XmlNode
             Dim xNodeList As XmlNodeList
-            Dim NodeName As Object
+            Dim Method As Object
             xDoc = New XmlDocument
             ' Child nodes of a detection element are read by position, not by name: 0 name, 1 URL,
             ' 2 keyword, 3 current IP, 4 user, 5 password, 6 method type, 7 status, 9 modified
@@ -297,16 +293,16 @@ DidntFindIP:
             xDoc.Load("c:\\mintdata\\mintdns.xml")
             xNodeList = xDoc.SelectNodes("main/detection")
             For Each xNode In xNodeList
-                NodeName = xNode.ChildNodes.Item(6).InnerText
-                If (NodeName = "Adapter") Then
+                Method = xNode.ChildNodes.Item(6).InnerText
+                If (Method = "Adapter") Then
                     TAdapter(xNode.ChildNodes.Item(0).InnerText, xNode.ChildNodes.Item(10).InnerText)
                 End If
-                If (NodeName = "Router") Then
+                If (Method = "Router") Then
                     UPDetect(xNode.ChildNodes.Item(0).InnerText, _
                     xNode.ChildNodes.Item(1).InnerText, xNode.ChildNodes.Item(2).InnerText, _
                     xNode.ChildNodes.Item(4).InnerText, xNode.ChildNodes.Item(5).InnerText)
                 End If
-                If (NodeName = "Default") Then
+                If (Method = "Default") Then
                     DefaultDetect()
                 End If
             Next
@@ -331,9 +327,8 @@ DidntFindIP:
             Dim temp As String
             Dim MULTIIP() As String
             Dim ipAddress As String
-            Dim Valid As String
+            Dim Valid As Boolean
             ipAddress = ""
-            Valid = ""
 
             For Each obj As Management.ManagementObject In searcher.Get()
                 AdapterIndex = Nothing
@@ -360,8 +355,6 @@ DidntFindIP:
                 End If
             Next obj
 
-            ' Valid is a String, so this holds "True" or "False", and the If below converts it
-            ' back.
             Valid = ValidIP(BrandNew)
 
             xDoc = New XmlDocument
@@ -406,17 +399,17 @@ DidntFindIP:
             xNode = xDoc.SelectSingleNode("main/detection[name='" & Name & "']")
 
             If Not (xNode Is Nothing) Then
-                Dim finder As String = ""
+                Dim statspage As String = ""
                 KeyedIP = ""
                 Valid = False
-                finder = Connect(URL, User, Password)
+                statspage = Connect(URL, User, Password)
 
-                If (finder = "Failed") Then
+                If (statspage = "Failed") Then
                     xNode.ChildNodes.Item(7).InnerText = "Inoperable"
                     xDoc.Save("c:\\mintdata\\mintdns.xml")
                     GoTo Ending
                 End If
-                KeyedIP = FindIPInString(finder, Keyword)
+                KeyedIP = FindIPInString(statspage, Keyword)
                 If KeyedIP = "Keyword not found" Then
                     xNode.ChildNodes.Item(7).InnerText = "Inoperable"
                     xDoc.Save("c:\\mintdata\\mintdns.xml")
@@ -447,7 +440,6 @@ Ending:
         End Try
     End Function
     Public Function Send_Updates() As Boolean
-        Dim MasterMy As String = ""
         Dim MyCredentials, MyPassword, MyDDNS As String
         Dim completed As Boolean = False
         MyCredentials = ""
@@ -458,10 +450,10 @@ Ending:
             Dim domnode As XmlNode
             Dim xdoc As XmlDocument
             Dim mNode As XmlNode
-            Dim internalvar As Object
+            Dim DetectName As Object
             Dim destination As String
             Dim reply As String
-            Dim Domain, oldIP, DetectName As Object
+            Dim Domain, oldIP, Disabled As Object
             xdoc = New XmlDocument
             xdoc.Load("c:\\mintdata\\mintdns.xml")
             ' Settings children by position: 0 base URL of the service, 3 user, 4 password.
@@ -479,10 +471,10 @@ Ending:
                         ' detection method or "Exclude From Update".
                         Domain = domnode.ChildNodes.Item(0).InnerText
                         oldIP = domnode.ChildNodes.Item(1).InnerText
-                        DetectName = domnode.ChildNodes.Item(2).InnerText
-                        internalvar = domnode.ChildNodes.Item(3).InnerText
-                        If Not (internalvar = "Exclude From Update") Then
-                            If (internalvar = "Default Detection Method") Then
+                        Disabled = domnode.ChildNodes.Item(2).InnerText
+                        DetectName = domnode.ChildNodes.Item(3).InnerText
+                        If Not (DetectName = "Exclude From Update") Then
+                            If (DetectName = "Default Detection Method") Then
                                 mNode = xdoc.SelectSingleNode("main/detection[name='Default Detection Method']")
                                 If Not (mNode Is Nothing) Then
                                     If Not (oldIP = mNode.ChildNodes.Item(3).InnerText) Then
@@ -508,7 +500,7 @@ Ending:
                                     End If
                                 End If
                             Else
-                                mNode = xdoc.SelectSingleNode("main/detection[name='" + internalvar + "']")
+                                mNode = xdoc.SelectSingleNode("main/detection[name='" + DetectName + "']")
                                 If Not (mNode Is Nothing) Then
                                     If Not (oldIP = mNode.ChildNodes.Item(3).InnerText) Then
                                         CreateInformational("A DDNS update was performed for the domain: " + Domain, 111)
@@ -537,14 +529,11 @@ Ending:
         Dim lastmodified As Boolean = False
         Try
             Dim MyPath, KeyedIP, OldOne, myurl As String
-            Dim ValidUsable, ValidKeyed As String
-            Dim Valid As String
+            Dim ValidUsable As Boolean
             MyPath = ""
             KeyedIP = ""
             OldOne = ""
             myurl = ""
-            ValidUsable = ""
-            ValidKeyed = ""
             Dim xdoc As XmlDocument
             Dim xnode As XmlNode
             xdoc = New XmlDocument
@@ -555,11 +544,10 @@ Ending:
                 xnode = xdoc.SelectSingleNode("main/detection[name='Default Detection Method']")
                 If Not (xnode Is Nothing) Then
                     OldOne = xnode.ChildNodes.Item(3).InnerText
-                    Valid = MyPath & "/ipcheck.aspx"
+                    myurl = MyPath & "/ipcheck.aspx"
                     ' The whole body of the check page is taken as the address, so that page has
                     ' to return the address and nothing else; any other reply is not stored.
-                    KeyedIP = Connect(Valid)
-                    ValidKeyed = ValidIP(OldOne)
+                    KeyedIP = Connect(myurl)
                     ValidUsable = ValidIP(KeyedIP)
                     If Not (OldOne = KeyedIP) And ValidUsable Then
                         lastmodified = True

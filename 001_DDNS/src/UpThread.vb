@@ -5,7 +5,7 @@ Public Class UpThread
     Dim objThread As Thread
     Dim ChkThread As Thread
     Dim ipThread As Thread
-    Dim ZeroDay As String
+    Dim LastUpdated As String
     Sub Update_IP()
         Dim ts As ThreadStart = AddressOf IP_Update
         objThread = New Thread(ts)
@@ -27,15 +27,15 @@ Public Class UpThread
                 'The first element is ID,skip
                 Functions.Hours = SettingsNode.ChildNodes(1).InnerText
                 Functions.Minutes = SettingsNode.ChildNodes(2).InnerText
-                ' ZeroDay holds the last send time as short time text, e.g. "14:30", and is empty
+                ' LastUpdated holds the last send time as short time text, e.g. "14:30", and is empty
                 ' only on the first pass.
-                If ZeroDay = "" Then
-                    ZeroDay = FormatDateTime(TimeOfDay, DateFormat.ShortTime)
+                If LastUpdated = "" Then
+                    LastUpdated = FormatDateTime(TimeOfDay, DateFormat.ShortTime)
                 End If
-                If Functions.CheckDaily(ZeroDay) Then
+                If Functions.CheckDaily(LastUpdated) Then
                     Functions.Maintain_IP_Detect()
                     Functions.Send_Updates()
-                    ZeroDay = FormatDateTime(TimeOfDay, DateFormat.ShortTime)
+                    LastUpdated = FormatDateTime(TimeOfDay, DateFormat.ShortTime)
                 End If
                 ' Checks every 10 seconds.
                 Thread.Sleep(10000)
