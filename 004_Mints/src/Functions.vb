@@ -59,23 +59,23 @@ Module Functions
         '***        statspage = webpage containing status information                               ***
         '***        keyword = keyword to search for with the IP address                             ***
         '*********************************************************************************************
-        Dim srvip, strIP() As String, start2 As Object
-        start2 = 0
+        Dim srvip, strIP() As String, start As Object
+        start = 0
         Try
             If Trim(statspage) <> vbNullString Then
                 If Trim(Keyword) IsNot Nothing Then
                     ' InStr returns 1 for an empty keyword, so with no keyword the scan starts at
                     ' the first character. A keyword limits the search to text at or after it.
-                    start2 = InStr(statspage, Keyword)
+                    start = InStr(statspage, Keyword)
                 End If
-                If start2 = 0 Then 'If keyword is not on the page
+                If start = 0 Then 'If keyword is not on the page
                     Return "Keyword not found"
                 End If
-                Do Until start2 > Len(statspage)
+                Do Until start > Len(statspage)
                     ' 15 characters is the longest dotted quad, e.g. 255.255.255.255. The window
                     ' must start on a digit, so a match begins at the address's first character.
-                    If Mid(statspage, start2, 15) Like "*.*.*.*" And IsNumeric(Mid(statspage, start2, 1)) Then
-                        strIP = Split(Mid(statspage, start2, 15), ".")
+                    If Mid(statspage, start, 15) Like "*.*.*.*" And IsNumeric(Mid(statspage, start, 1)) Then
+                        strIP = Split(Mid(statspage, start, 15), ".")
 
                         Dim iEnd As Short = 1
                         Do Until IsNumeric(Mid(strIP(3), iEnd, 1)) = False Or iEnd > Len(strIP(3))
@@ -89,7 +89,7 @@ Module Functions
                         If ValidIP(srvip) Or srvip = "0.0.0.0" Then Exit Do
                         srvip = vbNullString
                     End If
-                    start2 = start2 + 1
+                    start = start + 1
                 Loop
             End If
             ' When nothing is found, or the page is empty, the result is 0.0.0.0. An empty page
@@ -108,13 +108,11 @@ Module Functions
     '*********************************************************************************************
     Private Function Lefty(ByVal str As String, ByVal index As Integer) As String
         ' Substring throws when index exceeds the string length; CheckDaily catches it.
-        Dim a As String = str.Substring(0, index)
-        Return a
+        Return str.Substring(0, index)
     End Function
 
     Private Function Righty(ByVal str As String, ByVal index As Integer) As String
-        Dim a As String = str.Substring(str.Length - index)
-        Return a
+        Return str.Substring(str.Length - index)
     End Function
     
     Public Function CheckDaily(ByRef tempTimeNow As String) As Boolean
@@ -227,9 +225,8 @@ Module Functions
 
             Dim s As IO.Stream = Response.GetResponseStream
             Dim sr As New System.IO.StreamReader(s)
-            Dim theResponse As String = sr.ReadToEnd
 
-            Connect = theResponse
+            Connect = sr.ReadToEnd
             s.Close()
             Request = Nothing
             Response = Nothing
@@ -257,7 +254,7 @@ Module Functions
         Dim Password As String = ""
         Dim serverLoc As String = ""
         Dim domName As String = ""
-        Dim sort1 As Integer
+        Dim index As Integer
         Dim arrXML As New ArrayList
         Dim arrDB As New ArrayList
 
@@ -349,8 +346,8 @@ Module Functions
                 ' arrXML must be sorted before BinarySearch. A negative result means the domain is
                 ' no longer in the server list. If the server list is empty, every local domain is
                 ' deleted.
-                sort1 = arrXML.BinarySearch(domName, New CaseInsensitiveComparer)
-                If sort1 < 0 Then
+                index = arrXML.BinarySearch(domName, New CaseInsensitiveComparer)
+                If index < 0 Then
                     dbCommand = New OleDbCommand("Delete From Domains Where URL = ?", dbConn)
                     dbCommand.Parameters.AddWithValue("?", domName)
                     odr = dbCommand.ExecuteReader
@@ -374,7 +371,7 @@ Module Functions
         ' BaseDirectory ends with a directory separator, which these connection strings rely on
         ' when appending progdb.mdb.
         Dim dbConn As New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & AppDomain.CurrentDomain.BaseDirectory & "progdb.mdb;")
-        Dim domName As String = ""
+        Dim method As String = ""
 
         Try
             Dim dbCommand As New OleDbCommand("Select * from IP_Detection", dbConn)
@@ -382,12 +379,12 @@ Module Functions
             Dim odr As OleDbDataReader = dbCommand.ExecuteReader
             If odr.HasRows Then
                 While odr.Read
-                    domName = odr.Item("Method").ToString
+                    method = odr.Item("Method").ToString
                     ' Method values other than Adapter or Router are skipped.
-                    If domName = "Adapter" Then
+                    If method = "Adapter" Then
                         TAdapter(odr.Item("Ident").ToString, odr.Item("A_Index").ToString)
                     End If
-                    If domName = "Router" Then
+                    If method = "Router" Then
                         UPDetect(odr.Item("Ident").ToString, odr.Item("URL").ToString, odr.Item("Keyword").ToString, odr.Item("UserID").ToString, odr.Item("Password").ToString)
                     End If
                 End While
@@ -416,7 +413,6 @@ Module Functions
             Dim strIX As String = ""
             Dim strDesc As String = ""
             Dim ipVal As String = ""
-            Dim strValid As String = ""
 
             For Each objMO In objMOS.Get
                 strIX = vbNullString
@@ -442,8 +438,7 @@ Module Functions
 
             ' strIP stays empty when no adapter has that index or the adapter has no address, and
             ' ValidIP rejects an empty string.
-            strValid = CStr(ValidIP(strIP))
-            If strValid Then
+            If ValidIP(strIP) Then
                 dbCommand = New OleDbCommand("UPDATE IP_Detection SET IP = ? Where (Ident = ?)", dbConn)
                 dbCommand.Parameters.AddWithValue("?", strIP)
                 dbCommand.Parameters.AddWithValue("?", Name)

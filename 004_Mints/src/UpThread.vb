@@ -38,8 +38,7 @@ Public Class UpThread
                         LastUpdated = FormatDateTime(TimeOfDay, DateFormat.ShortTime)
                     End If
 
-                    ' The test passes only when CheckDaily returns True.
-                    If Not Functions.CheckDaily(LastUpdated) = False Then
+                    If Functions.CheckDaily(LastUpdated) Then
                         Functions.Send_Updates()
                         LastUpdated = FormatDateTime(TimeOfDay, DateFormat.ShortTime)
                     End If
