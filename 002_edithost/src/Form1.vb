@@ -5,16 +5,11 @@ Public Class Form1
         tdoc.XmlResolver = Nothing
         tdoc.Load(AppDomain.CurrentDomain.BaseDirectory & "\\DDNS Enterprise Client\\norverix.xml")
         Try
-            Dim tmp As String
-            tmp = ""
-
-            Dim node3 = tdoc.SelectSingleNode("main/settings")
-            If node3 IsNot Nothing Then
+            Dim settingsNode = tdoc.SelectSingleNode("main/settings")
+            If settingsNode IsNot Nothing Then
                 ' The URL is the first child of main/settings; if it has no children, the
                 ' exception is swallowed and the box stays empty.
-                tmp = node3.ChildNodes(0).InnerText
-
-                TextBox1.Text = tmp
+                TextBox1.Text = settingsNode.ChildNodes(0).InnerText
             End If
         Catch ex As Exception
 
@@ -36,10 +31,10 @@ Public Class Form1
         Dim tdoc As New System.Xml.XmlDocument
         tdoc.XmlResolver = Nothing
         tdoc.Load(AppDomain.CurrentDomain.BaseDirectory & "\\DDNS Enterprise Client\\norverix.xml")
-        Dim node3 = tdoc.SelectSingleNode("main/settings")
+        Dim settingsNode = tdoc.SelectSingleNode("main/settings")
         ' Without main/settings, nothing is saved and no message appears.
-        If node3 IsNot Nothing Then
-            node3.ChildNodes(0).InnerText = TextBox1.Text
+        If settingsNode IsNot Nothing Then
+            settingsNode.ChildNodes(0).InnerText = TextBox1.Text
             tdoc.Save(AppDomain.CurrentDomain.BaseDirectory & "\\DDNS Enterprise Client\\norverix.xml")
             MsgBox("The URL was updated.", vbInformation)
             Me.Refresh_Box()
@@ -58,14 +53,9 @@ Public Class Form1
         tdoc.XmlResolver = Nothing
         tdoc.Load(AppDomain.CurrentDomain.BaseDirectory & "\\DDNS Enterprise Client\\norverix.xml")
         Try
-            Dim tmp As String
-            tmp = ""
-
-            Dim node3 = tdoc.SelectSingleNode("main/settings")
-            If node3 IsNot Nothing Then
-                tmp = node3.ChildNodes(0).InnerText
-
-                TextBox1.Text = tmp
+            Dim settingsNode = tdoc.SelectSingleNode("main/settings")
+            If settingsNode IsNot Nothing Then
+                TextBox1.Text = settingsNode.ChildNodes(0).InnerText
             End If
         Catch ex As Exception
 

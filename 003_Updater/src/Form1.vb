@@ -15,8 +15,6 @@ Public Class Form1
 
     Private Sub OnDownloadProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
         Try
-            Dim fileSizeInBytes As Long = e.TotalBytesToReceive
-            Dim todaysDownloadInBytes As Long = e.BytesReceived
             Dim percentage As Integer = e.ProgressPercentage
             If percentage < 100 Then
                 ProgressBar1.Value = percentage
@@ -40,22 +38,22 @@ Public Class Form1
             Try
                 'All pieces are downloaded. Download complete.
                 Dim processes As Process() = Process.GetProcessesByName("DDNS")
-                For Each proccess As Process In processes
-                    proccess.Kill()
+                For Each process As Process In processes
+                    process.Kill()
                 Next
-                Dim processes1 As Process() = Process.GetProcessesByName("ddnsclient")
-                For Each proccess As Process In processes1
-                    proccess.Kill()
+                Dim clientProcesses As Process() = Process.GetProcessesByName("ddnsclient")
+                For Each process As Process In clientProcesses
+                    process.Kill()
                 Next
                 Do While IsProcessRunning("localhost", "ddnsclient.exe") <> False
                 Loop
                 Do While IsProcessRunning("localhost", "ddns.exe") <> False
                 Loop
 
-                Dim strFile As FileInfo = New FileInfo(AppDomain.CurrentDomain.BaseDirectory & "ddnsclient.exe")
-                strFile.Delete()
-                Dim strFile1 As FileInfo = New FileInfo(AppDomain.CurrentDomain.BaseDirectory & "ddns.exe")
-                strFile1.Delete()
+                Dim clientFile As FileInfo = New FileInfo(AppDomain.CurrentDomain.BaseDirectory & "ddnsclient.exe")
+                clientFile.Delete()
+                Dim serviceFile As FileInfo = New FileInfo(AppDomain.CurrentDomain.BaseDirectory & "ddns.exe")
+                serviceFile.Delete()
 
                 My.Computer.FileSystem.RenameFile(AppDomain.CurrentDomain.BaseDirectory & "ddns.exu", "ddns.exe")
                 My.Computer.FileSystem.RenameFile(AppDomain.CurrentDomain.BaseDirectory & "ddnsclient.exu", "ddnsclient.exe")
