@@ -2,8 +2,6 @@ Imports System.IO
 Imports System.Net
 Module Module1
 
-    Dim cmd As String
-
     Sub Main()
         Main(Environment.GetCommandLineArgs)
     End Sub
@@ -37,13 +35,12 @@ Module Module1
         Console.WriteLine()
 
     End Function
-    Private Function dns(ByVal txtr As String)
+    Private Function dns(ByVal address As String)
         Dim m As New APIIniFile()
-        Dim check As Boolean = IsValidIPAddress(txtr)
-        If check = True Then
-            m.WriteTo("C:\mintdata\mintDNS.ini", "DNS", "IP", txtr)
+        If IsValidIPAddress(address) Then
+            m.WriteTo("C:\mintdata\mintDNS.ini", "DNS", "IP", address)
             Console.WriteLine()
-            Console.WriteLine("DNS server was set to. " & txtr)
+            Console.WriteLine("DNS server was set to. " & address)
             Console.WriteLine()
         Else
             Console.WriteLine()

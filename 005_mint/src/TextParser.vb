@@ -197,7 +197,6 @@ Public Class TextParser : Inherits SortedList
     Public Overloads Function Split(ByVal expression As String, ByVal delimiter As String, ByVal qualifier As String, ByVal ignoreCase As Boolean) As String()
 
         Dim f As Integer = 0
-        Dim l As Integer = 0
         Dim q As Boolean = False
         Dim fields As New ArrayList
 
@@ -207,7 +206,6 @@ Public Class TextParser : Inherits SortedList
                 q = Not q
             ElseIf Not q AndAlso (Not delimiter Is Nothing) AndAlso (String.Compare(expression, i, delimiter, 0, delimiter.Length, ignoreCase) = 0) Then
                 fields.Add(expression.Substring(f, i - f))
-                l += 1
                 f = i + delimiter.Length
             End If
 
@@ -217,9 +215,9 @@ Public Class TextParser : Inherits SortedList
             fields.Add(expression.Substring(f, expression.Length - f))
         End If
 
-        Dim fix(fields.Count - 1) As String
-        fields.CopyTo(fix)
-        Return fix
+        Dim result(fields.Count - 1) As String
+        fields.CopyTo(result)
+        Return result
 
     End Function
 
