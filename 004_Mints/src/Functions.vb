@@ -354,8 +354,6 @@ Module Functions
                     odr.Close()
                 End If
             Next
-            odr.Close()
-            dbConn.Close()
             ReadDoms = True
 
         Catch
@@ -392,7 +390,6 @@ Module Functions
                 Exit Function
             End If
             odr.Close()
-            dbConn.Close()
         Catch
             CreateError(Err.Description & " " & Err.Source, Err.Number)
         Finally
@@ -553,7 +550,6 @@ Module Functions
                 Exit Function
             End If
             odr.Close()
-            dbConn.Close()
         Catch
             CreateError(Err.Description & " " & Err.Source, Err.Number)
         Finally
